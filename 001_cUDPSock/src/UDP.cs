@@ -1,4 +1,5 @@
 using System;
+using System.Configuration;
 using System.Net;
 using System.Net.Sockets;
 using System.Text;
@@ -297,12 +298,13 @@ namespace cUDPSock
 
                     IPEndPoint endPoint;
 
-                    // Only this exact string selects IPAddress.Broadcast. Any other value goes to
+                    // Only this exact string selects the broadcast address, the appSettings key
+                    // BroadcastAddress (255.255.255.255 when unset). Any other value goes to
                     // IPAddress.Parse, so a host name throws, is reported through Err, and Send
                     // returns 0.
                     if (RemoteHost == "255.255.255.255")
                     {
-                        endPoint = new IPEndPoint(IPAddress.Broadcast, iRemotePort);
+                        endPoint = new IPEndPoint(IPAddress.Parse(ConfigurationManager.AppSettings["BroadcastAddress"] ?? "255.255.255.255"), iRemotePort);
                     }
                     else
                     {
@@ -367,7 +369,7 @@ namespace cUDPSock
 
                     if (RemoteHost == "255.255.255.255")
                     {
-                        endPoint = new IPEndPoint(IPAddress.Broadcast, iRemotePort);
+                        endPoint = new IPEndPoint(IPAddress.Parse(ConfigurationManager.AppSettings["BroadcastAddress"] ?? "255.255.255.255"), iRemotePort);
                     }
                     else
                     {

@@ -1336,7 +1336,7 @@ namespace NC9200Config
                             // TBIN/.BIN. One mismatch stops the whole batch.
                             if ((isNc9300(lv.Text) && fwtype != FirmwareEnum.RaspBerry) || (!isNc9300(lv.Text) && fwtype != FirmwareEnum.Tibbo))
                             {
-                                MessageBox.Show("Obs! Firmwaret st\uFFFDmmer inte överens med enheten!\r\nKontrollera att du valt r\uFFFDtt fil", "Varning!", MessageBoxButtons.OK, MessageBoxIcon.Warning);
+                                MessageBox.Show("Obs! Firmwaret stämmer inte överens med enheten!\r\nKontrollera att du valt rätt fil", "Varning!", MessageBoxButtons.OK, MessageBoxIcon.Warning);
                                 return;
                             }
 
