@@ -382,7 +382,7 @@ namespace NC9200Config
             if (lvUnits.InvokeRequired)
             {
                 SetAddListView Setter = new SetAddListView(AddListView);
-                this.Invoke(Setter, new object[] { sMac, sIp });
+                lvUnits.Invoke(Setter, new object[] { sMac, sIp });
             }
             else
             {
@@ -460,7 +460,7 @@ namespace NC9200Config
             if (lvUnits.InvokeRequired)
             {
                 SetUpdateListView Setter = new SetUpdateListView(UpdateListView);
-                this.Invoke(Setter, new object[] { sMac, sIp, sData });
+                lvUnits.Invoke(Setter, new object[] { sMac, sIp, sData });
             }
             else
             {
