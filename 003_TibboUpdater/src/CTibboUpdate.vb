@@ -200,8 +200,7 @@ Public Class CTibboUpdate
     Public Function UploadApplication(ByVal sFilename As String, Optional ByVal sIp As String = "255.255.255.255") As Boolean
         Dim sData, sLine As String
         Dim iLen, iStarted As Int32
-        ' The upper bound is 128, so the array holds 129 bytes while Read fills only 128.
-        Dim abLine(128) As Byte
+        Dim abLine(127) As Byte
         Dim iRetry As Int32
 
         Me.sTargetIP = sIp
