@@ -10,5 +10,5 @@ sed -i 's/key="BroadcastAddress" value="[^"]*"/key="BroadcastAddress" value="127
 mono stubs/Units/bin/Debug/net48/StandInUnits.exe "${TMPDIR:-/tmp}/units" \
     0.36.119.1.2.3=127.0.0.2 0.2.3.4.5.6=127.0.0.3 B827EB010203=127.0.0.4 &
 units=$!
-trap 'kill $units' EXIT
+trap 'kill $units' EXIT INT TERM
 PATH="$PWD/stubs/Notepad:$PATH" ProgramFiles="$PWD/stubs" MONO_IOMAP=all mono $out/NC9200Config.exe

@@ -221,6 +221,12 @@ namespace NC9200Config
 
         private void TibboUpdate_UploadFinished(int iResends)
         {
+            // Raised on the upload worker; the wait and the refresh below start the window's timers.
+            if (this.InvokeRequired)
+            {
+                this.Invoke(new CTibboUpdate.UploadFinishedEventHandler(this.TibboUpdate_UploadFinished), new object[] { iResends });
+                return;
+            }
             // This reads the current selection, so it assumes a row is still selected when the
             // upload finishes.
             string currentMac = lvUnits.SelectedItems[0].Text;

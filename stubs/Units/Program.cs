@@ -68,15 +68,22 @@ namespace StandInUnits
                 while (true)
                 {
                     IPEndPoint from = null;
-                    byte[] d = c.Receive(ref from);
-                    lock (Units)
-                        foreach (Unit u in units)
-                        {
-                            byte[] reply = port == 17079 ? Config(u, Enc.GetString(d)) : port == 65535 ? Updater(u, d) : Blink(u, Enc.GetString(d));
-                            if (reply == null) continue;
-                            Log(u, "request " + Printable(d) + " from " + from + ", answer " + Printable(reply));
-                            u.Sockets[port].Send(reply, reply.Length, from);
-                        }
+                    try
+                    {
+                        byte[] d = c.Receive(ref from);
+                        lock (Units)
+                            foreach (Unit u in units)
+                            {
+                                byte[] reply = port == 17079 ? Config(u, Enc.GetString(d)) : port == 65535 ? Updater(u, d) : Blink(u, Enc.GetString(d));
+                                if (reply == null) continue;
+                                Log(u, "request " + Printable(d) + " from " + from + ", answer " + Printable(reply));
+                                u.Sockets[port].Send(reply, reply.Length, from);
+                            }
+                    }
+                    catch (Exception e)
+                    {
+                        Console.WriteLine("port " + port + ": " + e.Message);
+                    }
                 }
             }) { IsBackground = true }.Start();
         }
