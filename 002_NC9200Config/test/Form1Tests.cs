@@ -94,6 +94,8 @@ public class Form1Tests : IClassFixture<Configurator>
     [Fact]
     public void ChoosingAnInterfaceClearsTheListAndSearchesFromThatAddress()
     {
+        // Answers add rows while a search is on: a refresh starts one, an upload ends it.
+        app.Refill();
         AddStaleRow();
         string address = ChooseInterface();
         Assert.Equal(address, app.Run(() => app.Get<CTibboUpdate>("TibboUpdate").LocalIp));
