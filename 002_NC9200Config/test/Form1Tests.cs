@@ -245,6 +245,48 @@ public class Form1Tests : IClassFixture<Configurator>
     }
 
     [Fact]
+    public void UploadStoppedByTheUnitSaysSoAndRebootsIt()
+    {
+        // A unit of the test's own hears the broadcasts beside the stand-ins and stops the upload at its first packet.
+        const string mac = "0.36.119.0.0.15";
+        List<string> requests = new List<string>();
+        Encoding encoding = Encoding.GetEncoding(1252);
+        using (UdpClient broadcasts = new UdpClient())
+        using (UdpClient unit = new UdpClient(new IPEndPoint(IPAddress.Parse("127.0.0.15"), 0)))
+        {
+            broadcasts.Client.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, true);
+            broadcasts.Client.Bind(new IPEndPoint(IPAddress.Parse("127.255.255.255"), 65535));
+            new Thread(() =>
+            {
+                try
+                {
+                    for (IPEndPoint from = null; ; )
+                    {
+                        string s = encoding.GetString(broadcasts.Receive(ref from));
+                        if (!s.Contains("[" + mac + "]")) continue;
+                        lock (requests) requests.Add(s.Substring(s.IndexOf(']') + 1, s.Contains("|") ? s.IndexOf('|') - s.IndexOf(']') - 1 : 1));
+                        byte[] answer = encoding.GetBytes("_[" + mac + "]" + (s.Contains("]D") ? "C" : "A"));
+                        unit.Send(answer, answer.Length, from);
+                    }
+                }
+                catch (Exception)
+                {
+                    // Closed at the end of the test.
+                }
+            }) { IsBackground = true }.Start();
+            Assert.True(Configurator.Until(app.Complete, 10000));
+            app.Run(() => app.List.Items.Add(mac).SubItems.AddRange(new[] { "1.0", "", "", "127.0.0.15", "" }));
+            app.Run(() => { foreach (ListViewItem item in app.List.Items) item.Selected = item.Text == mac; });
+            var answered = app.Answer(Configurator.Accept, Configurator.Type(FirmwareFile(".bin", "", "TBIN")), Configurator.Accept);
+            var label = app.Texts("lblInfo", () => app.Click("btnUpload"));
+            Assert.Contains("Fel vid uppladning av firmware: Enheten avbröt uppdateringen. (", answered.Result[2]);
+            Assert.Contains("Uppladdning av firmware avbruten!", label);
+            lock (requests) Assert.Equal(new[] { "QF", "D", "EC", "EC" }, requests);
+        }
+        app.Refill();
+    }
+
+    [Fact]
     public void UploadRefusesFirmwareOfNoKnownKindAndFirmwareOfTheOtherKindOfUnit()
     {
         app.Select(Configurator.Em1000);
