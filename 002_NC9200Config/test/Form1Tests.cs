@@ -69,11 +69,11 @@ public class Form1Tests : IClassFixture<Configurator>
         Assert.True(Configurator.Until(() => app.Complete(), 8000), string.Join(" / ", app.Rows()));
 
         AddStaleRow();
-        app.Run(() => app.Form.GetType().GetMethod("OnKeyDown", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance)
+        app.Run(() => app.Form.GetType().GetMethod("OnKeyDown", BindingFlags.NonPublic | BindingFlags.Instance)
             .Invoke(app.Form, new object[] { new KeyEventArgs(Keys.ShiftKey) }));
         app.Click("btnRefresh");
         Assert.DoesNotContain(app.Rows(), r => r.StartsWith(Stale));
-        app.Run(() => app.Form.GetType().GetMethod("OnKeyUp", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance)
+        app.Run(() => app.Form.GetType().GetMethod("OnKeyUp", BindingFlags.NonPublic | BindingFlags.Instance)
             .Invoke(app.Form, new object[] { new KeyEventArgs(Keys.ShiftKey) }));
         Assert.True(Configurator.Until(() => app.Rows().Length == 3, 2000));
         app.Refill();
