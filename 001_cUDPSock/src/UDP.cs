@@ -114,8 +114,8 @@ namespace cUDPSock
                 // report the real value, e.g. "0" becomes "54321".
                 iLocalPort = ((IPEndPoint)sSock.Client.LocalEndPoint).Port;
 
-                // The receive thread is created only once per instance. A second Connect, Listen
-                // or Bind replaces sSock, and the same thread picks up the new socket.
+                // The receive thread is created once until Close. A second Connect, Listen or Bind
+                // replaces sSock, and the same thread picks up the new socket.
                 if (tState == null)
                 {
                     tState = new System.Threading.Thread(new System.Threading.ThreadStart(StateChecker));
@@ -125,6 +125,7 @@ namespace cUDPSock
                     tState.CurrentCulture = ci;
                     tState.CurrentUICulture = ci;
 
+                    bTerminate = false;
                     tState.Start();
                 }
 
@@ -172,6 +173,7 @@ namespace cUDPSock
                     tState.CurrentCulture = ci;
                     tState.CurrentUICulture = ci;
 
+                    bTerminate = false;
                     tState.Start();
                 }
 
@@ -223,6 +225,7 @@ namespace cUDPSock
                     tState.CurrentCulture = ci;
                     tState.CurrentUICulture = ci;
 
+                    bTerminate = false;
                     tState.Start();
                 }
 
@@ -259,6 +262,7 @@ namespace cUDPSock
                 }
                 if (tState != null)
                     tState.Abort();
+                tState = null;
                 if (sSock != null)
                     sSock.Close();
             }

@@ -11,16 +11,18 @@ public class UdpTests
     [InlineData("Connect")]
     [InlineData("Listen")]
     [InlineData("Bind")]
-    public void EachEntryPointBindsAPortAndRaisesBothEventsWithTheSender(string entryPoint)
+    public void EachEntryPointBindsAPortAndRaisesBothEventsWithTheSenderAgainAfterClose(string entryPoint)
     {
         var raw = new BlockingCollection<byte[]>();
         var text = new BlockingCollection<string>();
         var udp = new cUDP { LocalPort = "0" };
         udp.MessageReceived += (ref cUDP client, byte[] data) => raw.Add(data);
         udp.Received += s => text.Add(s);
-        Assert.Equal(true, typeof(cUDP).GetMethod(entryPoint).Invoke(udp, null));
+        for (int open = 0; open < 2; open++)
         try
         {
+            udp.LocalPort = "0";
+            Assert.Equal(true, typeof(cUDP).GetMethod(entryPoint).Invoke(udp, null));
             Assert.NotEqual("0", udp.LocalPort);
             using (var sender = new UdpClient(new IPEndPoint(IPAddress.Loopback, 0)))
             {
