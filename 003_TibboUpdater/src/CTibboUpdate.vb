@@ -219,6 +219,7 @@ Public Class CTibboUpdate
         End While
 
         Me.fs = System.IO.File.OpenRead(sFilename)
+        Me.iDataCntr = 0
         Dim iBytesTotal As Integer = 0
 
         Do
@@ -226,7 +227,7 @@ Public Class CTibboUpdate
             ' Counts whole packets, not bytes read. A 300-byte file reports 128, 256 and 384.
             iBytesTotal += 128
 
-            sLine = System.Text.Encoding.GetEncoding(1252).GetString(abLine)
+            sLine = System.Text.Encoding.GetEncoding(1252).GetString(abLine, 0, iLen)
             Dim iTry As Integer = 0
 
             sData = "_[" & Me.sTargetMac & "]D" & Me.DataCntr() & sLine
@@ -338,9 +339,9 @@ Restart:
             sLine = System.Text.Encoding.GetEncoding(1252).GetString(abLine)
             Dim iTry As Integer = 0
 
-            ' Layout: "_[" + MAC + "]D" + 2 counter bytes + 128 data bytes. A 12-character MAC
-            ' gives 146 bytes.
-            ReDim aTransmitFw(Me.sTargetMac.Length + 128 + 2 + 2 + 2 - 1)
+            ' Layout: "_[" + MAC + "]D" + 2 counter bytes + the data bytes read, 128 but in the last
+            ' packet. A 12-character MAC gives 146 bytes for a full packet.
+            ReDim aTransmitFw(Me.sTargetMac.Length + iLen + 2 + 2 + 2 - 1)
             i = 2
 
             aTransmitFw(0) = Asc("_")
@@ -358,7 +359,7 @@ Restart:
             aTransmitFw(i + 2) = aCntr(0)
             aTransmitFw(i + 3) = aCntr(1)
 
-            For Each b In abLine
+            For Each b In abLine.Take(iLen)
                 ' Data starts 4 past the "]" index, after "]", "D" and the two counter bytes.
                 aTransmitFw(i + 4) = b
                 i += 1
@@ -378,7 +379,8 @@ Send:
                         Me.chAction = "TIMEOUT"
                         If iTries > 0 Then
                             ' A packet timeout restarts from the query. The counter is reset to 0
-                            ' and the file is reopened, so the whole file is sent again.
+                            ' and the file is closed and reopened, so the whole file is sent again.
+                            Me.fs.Close()
                             GoTo Restart
                         End If
                         RaiseEvent UploadError("Timeout")
@@ -482,6 +484,7 @@ SendF:
                         RaiseEvent UploadError("Timeout")
                         Me.chAction = "TIMEOUT"
                         If iTries > 0 Then
+                            Me.fs.Close()
                             GoTo Restart
                         End If
 

@@ -75,15 +75,15 @@ Public Class UpdaterTests
     End Sub
 
     <Fact>
-    Public Sub UploadApplicationSendsTheFileInTextPacketsOfItsBytes()
+    Public Sub UploadApplicationSendsTheFileInTextPacketsOfItsBytesEachTimeFromCounterZero()
         Dim file As String = FirmwareFile(300)
         Dim updater As New CTibboUpdate()
         updater.TargetMac = StandInUnits.Nc9200Mac
-        Assert.True(updater.UploadApplication(file, "127.0.0.12"))
-        ' Three packets of 128 bytes; the last one ends with what the one before left.
-        Dim image As Byte() = Units.Image(StandInUnits.Nc9200Mac)
-        Assert.Equal(384, image.Length)
-        Assert.Equal(IO.File.ReadAllBytes(file), image.Take(300).ToArray())
+        ' The unit stops an upload whose packets do not count from 0.
+        For upload As Integer = 1 To 2
+            Assert.True(updater.UploadApplication(file, "127.0.0.12"))
+            Assert.Equal(IO.File.ReadAllBytes(file), Units.Image(StandInUnits.Nc9200Mac))
+        Next
         updater.Close()
     End Sub
 
@@ -96,9 +96,7 @@ Public Class UpdaterTests
         updater.TargetMac = StandInUnits.Nc9200Mac
         Assert.True(updater.UploadFirmware(file, "127.0.0.12"))
         Assert.Equal(0, resends)
-        ' A file of whole packets is followed by one more packet holding the last one again.
-        Dim bytes As Byte() = IO.File.ReadAllBytes(file)
-        Assert.Equal(bytes.Concat(bytes.Skip(128)).ToArray(), Units.Image(StandInUnits.Nc9200Mac))
+        Assert.Equal(IO.File.ReadAllBytes(file), Units.Image(StandInUnits.Nc9200Mac))
         updater.Close()
     End Sub
 

@@ -172,8 +172,15 @@ namespace StandInUnits
             if (!s.StartsWith("_[") || close < 0 || close + 1 >= s.Length || Norm(s.Substring(2, close - 2)) != Norm(u.Mac)) return null;
             if (s[close + 1] == 'D' && d.Length >= close + 4)
             {
-                // Two counter bytes, high first, then the data; a packet sent again replaces itself.
-                u.Image[d[close + 2] * 256 + d[close + 3]] = d.Skip(close + 4).ToArray();
+                // Two counter bytes, high first, then the data; a packet sent again replaces itself,
+                // and one that does not follow the packets so far stops the upload.
+                int n = d[close + 2] * 256 + d[close + 3];
+                if (n > u.Image.Count)
+                {
+                    Log(u, "packet " + n + " out of sequence, upload stopped");
+                    return Enc.GetBytes("_[" + u.Mac + "]C");
+                }
+                u.Image[n] = d.Skip(close + 4).ToArray();
                 return Enc.GetBytes(ok);
             }
             int bar = s.IndexOf('|', close);
