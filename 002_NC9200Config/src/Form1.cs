@@ -9,6 +9,7 @@ using System.Threading;
 using TibboUpdater;
 using System.Text;
 using System.IO;
+using System.Linq;
 using System.Net.NetworkInformation;
 
 namespace NC9200Config
@@ -19,7 +20,7 @@ namespace NC9200Config
         cUDPSock.cUDP SvarUDP;
         bool bShift;
         bool bSearch;
-        string DefIp;
+        string DefIp = "";
         string DefNM;
         string DefGW;
         string DefSRV;
@@ -723,10 +724,11 @@ namespace NC9200Config
                     progressBar1.Maximum = commands.Count;
                     foreach (string c in commands)
                     {
-                        // The flags are cleared before each send, so a late reply from the
-                        // previous query ends the wait for this one.
+                        // The flags and SettingData are cleared before each send, so a late reply
+                        // from the previous query ends the wait for this one.
                         this.bSendACK = false;
                         this.bSendNACK = false;
+                        this.SettingData = "";
 
                         string s = "QURY\t" + sMac + c + "\x1a";
 
@@ -738,8 +740,7 @@ namespace NC9200Config
                         progressBar1.PerformStep();
                         DateTime dt = DateTime.Now;
                         // This busy-waits up to 5 s per setting while pumping messages, so kind-5
-                        // replies can set the flags. A timeout leaves SettingData from the last
-                        // answer in place.
+                        // replies can set the flags. A timeout leaves SettingData empty.
                         while ((!bSendNACK && !bSendACK) && (DateTime.Now < dt.AddSeconds(5)))
                         {
                             Application.DoEvents();
@@ -828,7 +829,6 @@ namespace NC9200Config
                             {
                                 s += "PR=" + GetSetting(results, "PR") + "\n";
                             }
-                            s += "PR=" + "10\n";
                         }
                         // The payload is lines of "KEY=value\n" between 0x02 and the closing 0x1a.
                         s += "\x1a";
@@ -1209,6 +1209,7 @@ namespace NC9200Config
                     {
                         this.bSendACK = false;
                         this.bSendNACK = false;
+                        this.SettingData = "";
 
                         string s = "QURY\t" + sMac + c + "\x1a";
 
@@ -1254,14 +1255,13 @@ namespace NC9200Config
             // The file type is decided by content and extension together. "MZ" at the start with a
             // .FW extension means the NC9300 kind; "TBIN" as the last four bytes with a .BIN
             // extension means the Tibbo kind. Anything else stays Unknown.
-            if ((data[0] == 'M') && (data[1] == 'Z') && Path.GetExtension(fw).ToUpper() == ".FW")
+            if ((data.Length >= 2) && (data[0] == 'M') && (data[1] == 'Z') && Path.GetExtension(fw).ToUpper() == ".FW")
             {
                 retv = FirmwareEnum.RaspBerry;
             }
 
-            // This reads the last four bytes, so a file shorter than four bytes throws instead of
-            // returning Unknown.
-            if ((data[data.Length - 4] == 'T') && (data[data.Length - 3] == 'B') && (data[data.Length - 2] == 'I') && (data[data.Length - 1] == 'N') && Path.GetExtension(fw).ToUpper() == ".BIN")
+            // This reads the last four bytes, so a file shorter than four bytes stays Unknown.
+            if ((data.Length >= 4) && (data[data.Length - 4] == 'T') && (data[data.Length - 3] == 'B') && (data[data.Length - 2] == 'I') && (data[data.Length - 1] == 'N') && Path.GetExtension(fw).ToUpper() == ".BIN")
             {
                 retv = FirmwareEnum.Tibbo;
             }
@@ -1545,6 +1545,8 @@ namespace NC9200Config
                 {
 
                 }
+                else
+                    Abort = true;
             }
             else
             
@@ -1554,6 +1556,8 @@ namespace NC9200Config
                 {
 
                 }
+                else
+                    Abort = true;
 
 
             }
@@ -1583,13 +1587,17 @@ namespace NC9200Config
             string sInput = Microsoft.VisualBasic.Interaction.InputBox("Ange första löpnr", "Löpnr");
             if (string.IsNullOrEmpty(sInput))
                 return;
-            // A non-numeric entry throws; an empty entry or Cancel returns.
-            int lopnr = Convert.ToInt32(sInput);
+            // A non-numeric entry, like an empty entry or Cancel, returns.
+            int lopnr;
+            if (!int.TryParse(sInput, out lopnr))
+                return;
             List<string> list = new List<string>();
             foreach (ListViewItem lv in lvUnits.Items)
             {
                 string ip = lv.Text;
                 string[] split = ip.Split('.');
+                if (isNc9300(ip))
+                    split = Enumerable.Range(0, ip.Length / 2).Select(i => Convert.ToInt32(ip.Substring(i * 2, 2), 16).ToString()).ToArray();
                 string week = "";
                 System.Globalization.DateTimeFormatInfo fi = System.Globalization.DateTimeFormatInfo.CurrentInfo;
                 DateTime dt = DateTime.Now;
@@ -1599,7 +1607,7 @@ namespace NC9200Config
 
                 // Columns are MAC parts 4 and 5 as three digits, then two-digit year and week,
                 // then a running number. For example, with parts 4,5 = 12,3 in week 7 of 2024 and
-                // start 100, the line is "012-003-2407-100". This needs at least six dotted parts.
+                // start 100, the line is "012-003-2407-100". An NC9300 MAC gives its six hex pairs.
                 string ipstring = (Convert.ToInt32(split[4])).ToString("000") + "-" + (Convert.ToInt32(split[5])).ToString("000") + "-" + week + "-" + lopnr.ToString();
                 lopnr++;
 
@@ -1721,6 +1729,8 @@ namespace NC9200Config
             {
                 string ip = lv.Text;
                 string[] split = ip.Split('.');
+                if (isNc9300(ip))
+                    split = Enumerable.Range(0, ip.Length / 2).Select(i => Convert.ToInt32(ip.Substring(i * 2, 2), 16).ToString()).ToArray();
 
                 mac = lv.Text + " : ";
 
@@ -1730,7 +1740,8 @@ namespace NC9200Config
                     if (!first)
                         mac += "-";
                     // Each decimal MAC part is written as two hex digits, so "0.36.119" becomes
-                    // "00-24-77". A part over 255 gives more digits.
+                    // "00-24-77", and "B827EB" keeps its pairs, "B8-27-EB". A part over 255 gives
+                    // more digits.
                     mac += Convert.ToInt32(s).ToString("X2");
                     first = false;
                 }

@@ -135,6 +135,13 @@ public sealed class Configurator : IDisposable
         });
     }
 
+    /// <summary>Adds the row of a unit that answers nothing, as one gone since the search, and selects only it.</summary>
+    public void SelectAbsentUnit()
+    {
+        Run(() => List.Items.Add("9.9.9.9.9.9").SubItems.AddRange(new[] { "1.0", "", "", "127.0.0.9", "" }));
+        Run(() => { foreach (ListViewItem item in List.Items) item.Selected = item.Text == "9.9.9.9.9.9"; });
+    }
+
     /// <summary>Each row as its cells and its icon, joined by '|'.</summary>
     public string[] Rows()
     {
@@ -198,7 +205,7 @@ public sealed class Configurator : IDisposable
             foreach (Action<Form> step in steps)
             {
                 Form dialog = null;
-                Assert.True(Until(() => (dialog = Run(() => Application.OpenForms.Cast<Form>().FirstOrDefault(f => f != Form && f.Visible && !answered.Contains(f)))) != null, 30000), "no window opened");
+                Assert.True(Until(() => (dialog = Run(() => Application.OpenForms.Cast<Form>().FirstOrDefault(f => f != Form && f.Visible && !answered.Contains(f)))) != null, 90000), "no window opened");
                 answered.Add(dialog);
                 shown.Add(Run(() =>
                 {

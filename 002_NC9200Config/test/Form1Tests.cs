@@ -24,11 +24,6 @@ public class Form1Tests : IClassFixture<Configurator>
         this.app = app;
     }
 
-    void AddStaleRow()
-    {
-        app.Run(() => app.List.Items.Add(Stale).SubItems.AddRange(new[] { "1.0", "", "", "127.0.0.9", "" }));
-    }
-
     /// <summary>A program of the test's own in a folder of its own, run by the shell; what it was given lands in "given".</summary>
     static string HostProgram(string folder, string name, string body)
     {
@@ -63,12 +58,12 @@ public class Form1Tests : IClassFixture<Configurator>
     [Fact]
     public void RefreshRefillsTheRowsDropsUnitsThatDoNotAnswerAndWithShiftClearsFirst()
     {
-        AddStaleRow();
+        app.SelectAbsentUnit();
         app.Click("btnRefresh");
         Assert.Contains(app.Rows(), r => r.StartsWith(Stale + "|?|?|?|?|?"));
         Assert.True(Configurator.Until(() => app.Complete(), 8000), string.Join(" / ", app.Rows()));
 
-        AddStaleRow();
+        app.SelectAbsentUnit();
         app.Run(() => app.Form.GetType().GetMethod("OnKeyDown", BindingFlags.NonPublic | BindingFlags.Instance)
             .Invoke(app.Form, new object[] { new KeyEventArgs(Keys.ShiftKey) }));
         app.Click("btnRefresh");
@@ -96,7 +91,7 @@ public class Form1Tests : IClassFixture<Configurator>
     {
         // Answers add rows while a search is on: a refresh starts one, an upload ends it.
         app.Refill();
-        AddStaleRow();
+        app.SelectAbsentUnit();
         string address = ChooseInterface();
         Assert.Equal(address, app.Run(() => app.Get<CTibboUpdate>("TibboUpdate").LocalIp));
         Assert.DoesNotContain(app.Rows(), r => r.StartsWith(Stale));
@@ -134,14 +129,14 @@ public class Form1Tests : IClassFixture<Configurator>
         Assert.Empty(enabled());
     }
 
-    static string[] Fields(Form dialog)
+    public static string[] Fields(Form dialog)
     {
         return new[] { "txtIP", "txtNetmask", "txtGateway", "txtServerIP" }.Select(f => Configurator.Get<TextBox>(dialog, f).Text)
             .Concat(new[] { Configurator.Get<CheckBox>(dialog, "chkDHCP").Checked.ToString() }).ToArray();
     }
 
     [Fact]
-    public void SetIpPrefillsTheUnitsSettingsStoresWhatIsAcceptedAndSaysWhenTheUnitRefuses()
+    public void SetIpPrefillsTheUnitsSettingsStoresWhatIsAcceptedSaysWhenTheUnitRefusesAndWithNoAnswersPrefillsWhatWasAccepted()
     {
         app.Select(Configurator.Em2000);
         int before = app.Count;
@@ -151,12 +146,14 @@ public class Form1Tests : IClassFixture<Configurator>
             prefilled = Fields(d);
             Configurator.Get<TextBox>(d, "txtIP").Text = "127.0.0.33";
             Configurator.Get<TextBox>(d, "txtGateway").Text = "127.0.0.254";
+            Configurator.Get<TextBox>(d, "txtProtnum").Text = "7";
             Configurator.Accept(d);
         }, Configurator.Accept);
         app.Click("btnIP");
         Assert.Equal(new[] { "127.0.0.3", "255.0.0.0", "127.0.0.1", "127.0.0.1", "False" }, prefilled);
         Assert.Contains("Inställningarna skickade.", accepted.Result[1]);
-        Assert.True(app.Printed(Configurator.Em2000 + " (127.0.0.3): stored DH=0 SR=127.0.0.1 IP=127.0.0.33 NM=255.0.0.0 GW=127.0.0.254 PR= PR=10", before));
+        Assert.True(app.Printed(Configurator.Em2000 + " (127.0.0.3): stored DH=0 SR=127.0.0.1 IP=127.0.0.33 NM=255.0.0.0 GW=127.0.0.254 PR=7", before));
+        Assert.DoesNotContain(app.Since(before), l => l.Contains("PR=10"));
 
         app.Select(Configurator.Em2000);
         var refused = app.Answer(d =>
@@ -168,6 +165,14 @@ public class Form1Tests : IClassFixture<Configurator>
         app.Click("btnIP");
         Assert.Equal("127.0.0.33", prefilled[0]);
         Assert.Contains("Inställningarna INTE Ok.", refused.Result[1]);
+
+        // A unit that answers no query, after the machine numbers were read.
+        Assert.True(Configurator.Until(() => app.Complete() && !app.Run(() => app.Get<System.Windows.Forms.Timer>("tmrClean").Enabled), 30000));
+        app.SelectAbsentUnit();
+        var unanswered = app.Answer(d => { prefilled = Fields(d); Configurator.Press("Avbryt")(d); });
+        app.Click("btnIP");
+        unanswered.Wait();
+        Assert.Equal(new[] { "127.0.0", "no address", "127.0.0.254", "127.0.0.1", "False" }, prefilled);
     }
 
     [Fact]
@@ -227,7 +232,21 @@ public class Form1Tests : IClassFixture<Configurator>
         var label = app.Texts("lblInfo", () => app.Click("btnUpload"));
         Assert.Contains("Obs! Ladda endast upp", answered.Result[0]);
         Assert.True(label.Contains("Uppladdning av firmware klar!"), string.Join(" / ", label));
-        Assert.Equal(File.ReadAllBytes(file), app.Image(Configurator.Em1000).Take(294));
+        Assert.Equal(File.ReadAllBytes(file), app.Image(Configurator.Em1000));
+        // The refresh after the upload reads the machine numbers again by itself.
+        Assert.True(Configurator.Until(app.Complete, 20000), string.Join(" / ", app.Rows()));
+    }
+
+    [Fact]
+    public void UploadToAUnitThatNeverAnswersIsNotSaidToBeDone()
+    {
+        Assert.True(Configurator.Until(app.Complete, 10000));
+        app.SelectAbsentUnit();
+        var answered = app.Answer(Configurator.Accept, Configurator.Type(FirmwareFile(".bin", "", "TBIN")), Configurator.Accept);
+        var label = app.Texts("lblInfo", () => app.Click("btnUpload"));
+        Assert.Contains("Timeout vid kommunikation. Försök igen.", answered.Result[2]);
+        Assert.Contains("Uppladdning av firmware avbruten!", label);
+        Assert.DoesNotContain("Uppladdning av firmware klar!", label);
         app.Refill();
     }
 
@@ -307,6 +326,9 @@ public class Form1Tests : IClassFixture<Configurator>
         Assert.Equal("Tibbo", kind(FirmwareFile(".bin", "", "TBIN")));
         Assert.Equal("Unknown", kind(FirmwareFile(".bin", "MZ", "")));
         Assert.Equal("Unknown", kind(FirmwareFile(".fw", "", "TBIN")));
+        string tiny = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName() + ".fw");
+        File.WriteAllText(tiny, "M");
+        Assert.Equal("Unknown", kind(tiny));
     }
 
     [Fact]
@@ -350,40 +372,35 @@ public class Form1Tests : IClassFixture<Configurator>
         return given;
     }
 
-    void RemoveNC9300()
-    {
-        app.Run(() => app.List.Items.Cast<ListViewItem>().First(i => i.Text == Configurator.Nc9300).Remove());
-    }
-
     [Fact]
     public void SerialNumberLabelsGoToNotepadOneLinePerUnitFromTheNumberTyped()
     {
         string given = Notepad();
-        RemoveNC9300();
-        var cancelled = app.Answer(Configurator.Press("Cancel"));
-        app.Click("btnLopNr");
-        cancelled.Wait();
+        foreach (Action<Form> answer in new[] { Configurator.Press("Cancel"), Configurator.Type("abc") })
+        {
+            var notNumber = app.Answer(answer);
+            app.Click("btnLopNr");
+            notNumber.Wait();
+        }
         Assert.False(File.Exists(given));
         var typed = app.Answer(Configurator.Type("100"));
         app.Click("btnLopNr");
         Assert.True(Configurator.Until(() => File.Exists(given) && File.ReadAllText(given) != "", 5000));
         string[] macs = app.Rows().Select(r => r.Split('|')[0]).ToArray();
         string[] lines = File.ReadAllLines(given);
-        Assert.Equal(2, lines.Length);
-        for (int i = 0; i < 2; i++)
-            Assert.Matches("^" + (macs[i] == Configurator.Em1000 ? "002-003" : "005-006") + "-[0-9]{4}-10" + i + "$", lines[i]);
-        app.Refill();
+        Assert.Equal(3, lines.Length);
+        for (int i = 0; i < 3; i++)
+            Assert.Matches("^" + (macs[i] == Configurator.Em2000 ? "005-006" : "002-003") + "-[0-9]{4}-10" + i + "$", lines[i]);
     }
 
     [Fact]
     public void MacListGoesToNotepadInHex()
     {
         string given = Notepad();
-        RemoveNC9300();
         app.Click("btnMacAdress");
         Assert.True(Configurator.Until(() => File.Exists(given) && File.ReadAllText(given) != "", 5000));
-        Assert.Equal(new[] { "0.2.3.4.5.6 : 00-02-03-04-05-06", "0.36.119.1.2.3 : 00-24-77-01-02-03" }, File.ReadAllLines(given).OrderBy(l => l));
-        app.Refill();
+        Assert.Equal(new[] { "0.2.3.4.5.6 : 00-02-03-04-05-06", "0.36.119.1.2.3 : 00-24-77-01-02-03", "B827EB010203 : B8-27-EB-01-02-03" },
+            File.ReadAllLines(given).OrderBy(l => l, StringComparer.Ordinal));
     }
 
     string Reply(string data)
@@ -431,6 +448,20 @@ public class Form1Tests : IClassFixture<Configurator>
 
 public class ClosingTests
 {
+    [Fact]
+    public void SetIpUsedFirstInASessionOnAUnitThatAnswersNothingOpensTheDialogEmpty()
+    {
+        using (Configurator app = new Configurator())
+        {
+            string[] prefilled = null;
+            app.SelectAbsentUnit();
+            var unanswered = app.Answer(d => { prefilled = Form1Tests.Fields(d); Configurator.Press("Avbryt")(d); });
+            app.Click("btnIP");
+            unanswered.Wait();
+            Assert.Equal(new[] { "", "", "", "", "False" }, prefilled);
+        }
+    }
+
     [Fact]
     public void ClosingTheWindowClosesBothSockets()
     {
