@@ -383,6 +383,17 @@ namespace NC9200Config
                 return s;
         }
 
+        /// <summary>
+        /// The MAC's parts as decimal text: the dotted parts of an NC9200 MAC, or the six hex pairs
+        /// of an NC9300 MAC, so "B827EB010203" gives "184", "39", "235", "1", "2", "3".
+        /// </summary>
+        private string[] MacParts(string MAC)
+        {
+            if (isNc9300(MAC))
+                return Enumerable.Range(0, MAC.Length / 2).Select(i => Convert.ToInt32(MAC.Substring(i * 2, 2), 16).ToString()).ToArray();
+            return MAC.Split('.');
+        }
+
         private delegate void SetAddListView(string sMac, String sIp);
         private void AddListView(string sMac, String sIp)
         {
@@ -1595,9 +1606,7 @@ namespace NC9200Config
             foreach (ListViewItem lv in lvUnits.Items)
             {
                 string ip = lv.Text;
-                string[] split = ip.Split('.');
-                if (isNc9300(ip))
-                    split = Enumerable.Range(0, ip.Length / 2).Select(i => Convert.ToInt32(ip.Substring(i * 2, 2), 16).ToString()).ToArray();
+                string[] split = MacParts(ip);
                 string week = "";
                 System.Globalization.DateTimeFormatInfo fi = System.Globalization.DateTimeFormatInfo.CurrentInfo;
                 DateTime dt = DateTime.Now;
@@ -1728,9 +1737,7 @@ namespace NC9200Config
             foreach (ListViewItem lv in lvUnits.Items)
             {
                 string ip = lv.Text;
-                string[] split = ip.Split('.');
-                if (isNc9300(ip))
-                    split = Enumerable.Range(0, ip.Length / 2).Select(i => Convert.ToInt32(ip.Substring(i * 2, 2), 16).ToString()).ToArray();
+                string[] split = MacParts(ip);
 
                 mac = lv.Text + " : ";
 
