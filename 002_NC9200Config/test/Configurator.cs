@@ -19,7 +19,7 @@ using Xunit;
 /// </summary>
 public sealed class Configurator : IDisposable
 {
-    public const string Em1000 = "0.36.119.1.2.3", Em2000 = "0.2.3.4.5.6", Nc9300 = "B827EB010203";
+    public const string Em1000 = "0.36.119.1.2.3", Em2000 = "0.2.3.4.5.6", Nc9300 = "B827EB010203", Absent = "9.9.9.9.9.9";
     public readonly string Folder = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName());
     public Form1 Form;
     readonly List<string> lines = new List<string>();
@@ -39,8 +39,7 @@ public sealed class Configurator : IDisposable
         Assert.True(Until(() => Count > 0, 10000), "the stand-in units did not start");
         ended = Start();
         Form = Application.OpenForms.OfType<Form1>().First();
-        // Once tmrClean has run, the searches of the start are over.
-        Assert.True(Until(() => Complete() && !Run(() => Get<System.Windows.Forms.Timer>("tmrClean").Enabled), 30000), "the units were not listed");
+        Assert.True(Until(Settled, 30000), "the units were not listed");
     }
 
     // Mono's WinForms posts some completions (BackgroundWorker's) to the first thread that used
@@ -138,8 +137,8 @@ public sealed class Configurator : IDisposable
     /// <summary>Adds the row of a unit that answers nothing, as one gone since the search, and selects only it.</summary>
     public void SelectAbsentUnit()
     {
-        Run(() => List.Items.Add("9.9.9.9.9.9").SubItems.AddRange(new[] { "1.0", "", "", "127.0.0.9", "" }));
-        Run(() => { foreach (ListViewItem item in List.Items) item.Selected = item.Text == "9.9.9.9.9.9"; });
+        Run(() => List.Items.Add(Absent).SubItems.AddRange(new[] { "1.0", "", "", "127.0.0.9", "" }));
+        Run(() => { foreach (ListViewItem item in List.Items) item.Selected = item.Text == Absent; });
     }
 
     /// <summary>Each row as its cells and its icon, joined by '|'.</summary>
@@ -154,6 +153,12 @@ public sealed class Configurator : IDisposable
     {
         string[] rows = Rows();
         return rows.Length == 3 && rows.All(r => r.Split('|')[1] == "1.0" && r.Split('|')[5] != "" && r.Split('|')[5] != "?");
+    }
+
+    /// <summary>True when the list is complete and tmrClean has run, so the last search is over.</summary>
+    public bool Settled()
+    {
+        return Complete() && !Run(() => Get<System.Windows.Forms.Timer>("tmrClean").Enabled);
     }
 
     /// <summary>Refreshes the list until it is complete again, after a test changed it.</summary>

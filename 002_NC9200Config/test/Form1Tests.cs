@@ -16,7 +16,6 @@ using Xunit;
 
 public class Form1Tests : IClassFixture<Configurator>
 {
-    const string Stale = "9.9.9.9.9.9";
     readonly Configurator app;
 
     public Form1Tests(Configurator app)
@@ -60,14 +59,14 @@ public class Form1Tests : IClassFixture<Configurator>
     {
         app.SelectAbsentUnit();
         app.Click("btnRefresh");
-        Assert.Contains(app.Rows(), r => r.StartsWith(Stale + "|?|?|?|?|?"));
+        Assert.Contains(app.Rows(), r => r.StartsWith(Configurator.Absent + "|?|?|?|?|?"));
         Assert.True(Configurator.Until(() => app.Complete(), 8000), string.Join(" / ", app.Rows()));
 
         app.SelectAbsentUnit();
         app.Run(() => app.Form.GetType().GetMethod("OnKeyDown", BindingFlags.NonPublic | BindingFlags.Instance)
             .Invoke(app.Form, new object[] { new KeyEventArgs(Keys.ShiftKey) }));
         app.Click("btnRefresh");
-        Assert.DoesNotContain(app.Rows(), r => r.StartsWith(Stale));
+        Assert.DoesNotContain(app.Rows(), r => r.StartsWith(Configurator.Absent));
         app.Run(() => app.Form.GetType().GetMethod("OnKeyUp", BindingFlags.NonPublic | BindingFlags.Instance)
             .Invoke(app.Form, new object[] { new KeyEventArgs(Keys.ShiftKey) }));
         Assert.True(Configurator.Until(() => app.Rows().Length == 3, 2000));
@@ -94,7 +93,7 @@ public class Form1Tests : IClassFixture<Configurator>
         app.SelectAbsentUnit();
         string address = ChooseInterface();
         Assert.Equal(address, app.Run(() => app.Get<CTibboUpdate>("TibboUpdate").LocalIp));
-        Assert.DoesNotContain(app.Rows(), r => r.StartsWith(Stale));
+        Assert.DoesNotContain(app.Rows(), r => r.StartsWith(Configurator.Absent));
         Assert.True(Configurator.Until(() => app.Complete(), 8000), string.Join(" / ", app.Rows()));
     }
 
@@ -167,7 +166,7 @@ public class Form1Tests : IClassFixture<Configurator>
         Assert.Contains("Inställningarna INTE Ok.", refused.Result[1]);
 
         // A unit that answers no query, after the machine numbers were read.
-        Assert.True(Configurator.Until(() => app.Complete() && !app.Run(() => app.Get<System.Windows.Forms.Timer>("tmrClean").Enabled), 30000));
+        Assert.True(Configurator.Until(app.Settled, 30000));
         app.SelectAbsentUnit();
         var unanswered = app.Answer(d => { prefilled = Fields(d); Configurator.Press("Avbryt")(d); });
         app.Click("btnIP");
