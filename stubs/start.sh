@@ -6,7 +6,7 @@
 set -e
 cd "$(dirname "$0")/.."
 dotnet build NC9200Config.sln -v q -nologo
-out=002_NC9200Config/src/bin/Debug/net48
+out=NC9200Config/src/bin/Debug/net48
 sed -i 's/key="BroadcastAddress" value="[^"]*"/key="BroadcastAddress" value="127.255.255.255"/' $out/NC9200Config.exe.config
 [ $# -gt 0 ] || set -- 0.36.119.1.2.3=127.0.0.2 0.2.3.4.5.6=127.0.0.3 B827EB010203=127.0.0.4
 mono stubs/Units/bin/Debug/net48/StandInUnits.exe "${TMPDIR:-/tmp}/units" "$@" &
