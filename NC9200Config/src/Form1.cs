@@ -96,8 +96,8 @@ namespace NC9200Config
             SvarUDP.Bind();
 
             SvarUDP.MessageReceived += SvarUDP_MessageReceived;
-            // The first refresh is started by timer1_Tick after one second, and the timer switches
-            // itself off.
+            // The first refresh is started by tmrRefresh_Tick after one second, and the timer
+            // switches itself off.
             this.tmrRefresh.Enabled = true;
         }
 
@@ -968,7 +968,7 @@ namespace NC9200Config
             }
         }
 
-        private void timer1_Tick(object sender, EventArgs e)
+        private void tmrRefresh_Tick(object sender, EventArgs e)
         {
             tmrRefresh.Enabled = false;
             btnRefresh_Click(null, null);
@@ -2029,7 +2029,7 @@ namespace NC9200Config
             // tmrRefresh
             // 
             this.tmrRefresh.Interval = 1000;
-            this.tmrRefresh.Tick += new System.EventHandler(this.timer1_Tick);
+            this.tmrRefresh.Tick += new System.EventHandler(this.tmrRefresh_Tick);
             // 
             // progressBar1
             // 
