@@ -612,11 +612,10 @@ namespace NC9200Config
                 if (idx < 1)
                     return;
                 string ms = s.Substring(1, idx - 1);
-                string m = ms;
 
 
 
-                if (m == this.sActiveMac)
+                if (ms == this.sActiveMac)
                 {
                     
 
@@ -676,9 +675,8 @@ namespace NC9200Config
                 if (idx > 1)
                 {
                     string ms = s.Substring(1, idx - 2);
-                    string m = ms;
 
-                    if (m == this.sActiveMac)
+                    if (ms == this.sActiveMac)
                         bSendACK = true;
                 }
             }
@@ -690,9 +688,8 @@ namespace NC9200Config
                 if (idx > 0)
                 {
                     string ms = s.Substring(1, idx - 1);
-                    string m = ms;
 
-                    if (m == this.sActiveMac)
+                    if (ms == this.sActiveMac)
                         bSendNACK = true;
                 }
             }
@@ -917,7 +914,6 @@ namespace NC9200Config
                 foreach (ListViewItem lv in lvUnits.SelectedItems)
                 {
                     string sMac = lv.Text;
-                    string sIp = lv.Text;
 
 
 
@@ -983,7 +979,6 @@ namespace NC9200Config
                 if (lvUnits.SelectedItems.Count > 0)
                 {
                     string sMac = lvUnits.SelectedItems[0].Text;
-                    string sIp = lvUnits.SelectedItems[0].SubItems[4].Text;
 
 
 
@@ -1035,7 +1030,6 @@ namespace NC9200Config
             if (lvUnits.SelectedItems != null)
             {
                 string sMac = lvUnits.SelectedItems[0].Text;
-                string sIp = lvUnits.SelectedItems[0].SubItems[4].Text;
 
                 string[] sMac1 = sMac.Split('.');
                 sMac = "";
@@ -1123,7 +1117,6 @@ namespace NC9200Config
         {
             if (lvUnits.SelectedItems != null)
             {
-                string sMac = lvUnits.SelectedItems[0].Text;
                 string sIp = lvUnits.SelectedItems[0].SubItems[4].Text;
 
                 string programDir;
@@ -1184,7 +1177,6 @@ namespace NC9200Config
                 if (lvUnits.SelectedItems.Count > 0)
                 {
                     string sMac = lvUnits.SelectedItems[0].Text;
-                    string sIp = lvUnits.SelectedItems[0].SubItems[4].Text;
 
 
                     string[] sMac1 = sMac.Split('.');
@@ -1605,8 +1597,7 @@ namespace NC9200Config
             List<string> list = new List<string>();
             foreach (ListViewItem lv in lvUnits.Items)
             {
-                string ip = lv.Text;
-                string[] split = MacParts(ip);
+                string[] split = MacParts(lv.Text);
                 string week = "";
                 System.Globalization.DateTimeFormatInfo fi = System.Globalization.DateTimeFormatInfo.CurrentInfo;
                 DateTime dt = DateTime.Now;
@@ -1617,12 +1608,12 @@ namespace NC9200Config
                 // Columns are MAC parts 4 and 5 as three digits, then two-digit year and week,
                 // then a running number. For example, with parts 4,5 = 12,3 in week 7 of 2024 and
                 // start 100, the line is "012-003-2407-100". An NC9300 MAC gives its six hex pairs.
-                string ipstring = (Convert.ToInt32(split[4])).ToString("000") + "-" + (Convert.ToInt32(split[5])).ToString("000") + "-" + week + "-" + lopnr.ToString();
+                string label = (Convert.ToInt32(split[4])).ToString("000") + "-" + (Convert.ToInt32(split[5])).ToString("000") + "-" + week + "-" + lopnr.ToString();
                 lopnr++;
 
-                list.Add(ipstring);
+                list.Add(label);
             }
-            string fileName = System.IO.Path.GetTempFileName(); ;
+            string fileName = System.IO.Path.GetTempFileName();
             System.IO.File.WriteAllLines(fileName, list);
             System.Diagnostics.Process.Start("notepad.exe", fileName);
 
@@ -1637,7 +1628,6 @@ namespace NC9200Config
                 // unit's IP.
                 for (int i = 0; i < 5; i++)
                 { 
-                    string sMac = lvUnits.SelectedItems[0].Text;
                     string sIp = lvUnits.SelectedItems[0].SubItems[4].Text;
 
                     string s = "B0";
@@ -1736,8 +1726,7 @@ namespace NC9200Config
             string mac = "";
             foreach (ListViewItem lv in lvUnits.Items)
             {
-                string ip = lv.Text;
-                string[] split = MacParts(ip);
+                string[] split = MacParts(lv.Text);
 
                 mac = lv.Text + " : ";
 
@@ -1756,7 +1745,7 @@ namespace NC9200Config
                 list.Add(mac);
             }
 
-            string fileName = System.IO.Path.GetTempFileName(); ;
+            string fileName = System.IO.Path.GetTempFileName();
             System.IO.File.WriteAllLines(fileName, list);
             System.Diagnostics.Process.Start("notepad.exe", fileName);
 
