@@ -108,7 +108,6 @@ namespace cUDPSock
                 sSock.EnableBroadcast = true;
 
                 sSock.Ttl = 127;
-                IPEndPoint RemoteIpEndPoint = new IPEndPoint(IPAddress.Any, 0);
 
                 // With iLocalPort 0 the OS picks a free port. Reading it back here makes LocalPort
                 // report the real value, e.g. "0" becomes "54321".
@@ -415,7 +414,6 @@ namespace cUDPSock
         {
             string RecS;
             Byte[] RecByteA = new Byte[8192 + 1];
-            int r;
 
             IPEndPoint RemoteIpEndPoint = new IPEndPoint(IPAddress.Any, 0);
 
@@ -431,7 +429,6 @@ namespace cUDPSock
                 {
                     if (sSock.Client != null)
                     {
-                        r = sSock.Available;
                         // Polling Available instead of blocking in Receive lets the loop see
                         // bTerminate between datagrams. The Sleep(1) calls keep the idle loop from
                         // spinning a core.
