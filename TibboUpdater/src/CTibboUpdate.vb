@@ -293,7 +293,6 @@ Send:
     End Function
 
     Public Function UploadFirmware(sFilename As String, Optional ByVal sIp As String = "255.255.255.255") As Boolean
-        Dim sData, sLine As String
         Dim iLen, iStarted As Int32
         Dim abLine(127) As Byte
         Dim iRetry As Int32
@@ -336,7 +335,6 @@ Restart:
             iLen = Me.fs.Read(abLine, 0, 128)
             iBytesTotal += 128
 
-            sLine = System.Text.Encoding.GetEncoding(1252).GetString(abLine)
             Dim iTry As Integer = 0
 
             ' Layout: "_[" + MAC + "]D" + 2 counter bytes + the data bytes read, 128 but in the last
@@ -583,10 +581,6 @@ Done:
 
         Console.WriteLine("In -> " & sAnsw & " Data: " & sCntr)
 
-        If sCntr.StartsWith(".") = True Then
-            sCntr = sCntr
-        End If
-
         ' chAction is changed only here and by the senders, so the upload wait loops end only when
         ' Received runs while they sleep. Any reply clears a pending Q, QF or D wait, whatever its
         ' answer code.
@@ -630,7 +624,6 @@ Done:
     ''' 16 are dropped by the masks.
     ''' </summary>
     Public Function IntToStr(ByVal v As Integer) As String
-        Dim str As String = Hex(v)
         Dim Nibh, Nibl As Integer
         Dim res As String = ""
         ' calculate the low and high byte value
